@@ -71,6 +71,7 @@ Public Class Notification
                     ' returnString is set only after verification passes, the result is SUCCESS or
                     ' ACCEPTED, and the procedure returns a row.
                     returnString = xdoc.ToString
+                    Return True
                 End With
             End Using
         Catch ex As Exception

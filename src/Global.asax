@@ -1,0 +1,1 @@
+<%@ Application Inherits="eTollETCapiService.Global_asax" %>
