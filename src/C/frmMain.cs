@@ -397,7 +397,8 @@ namespace C
 		
 		private string[] LoadArrayFromFile(string strFileName)
 		{
-            return null;
+            if (!System.IO.File.Exists(strFileName)) return new string[0];
+            return System.IO.File.ReadAllLines(strFileName);
 		}
 
 		private void frmMain_Resize(object sender, EventArgs e)
