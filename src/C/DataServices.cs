@@ -98,7 +98,7 @@ namespace C
 							break;
 					}
                        
-					IndexWords(strTitle, strURL, Left(strContent, (int)(lngSpacePos - 1)), bFirst);
+					IndexWords(strTitle, strURL, Left(strContent, (int)lngSpacePos), bFirst);
 
 					// Only the first chunk asks Addwords to replace the URL's existing entries,
 					// and later chunks are added to them.
