@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
-using System.Linq;
+using System.ComponentModel;
+using System.IO;
 using System.Net;
 using System.Reflection;
 using System.Text;
@@ -74,19 +75,30 @@ namespace WebLex.Tests
             return events;
         }
 
-        [Fact]
-        public void Crawl_OfThreeLinkedPagesThroughTheForm_RaisesEachStepAndIndexesThePages()
+        private static object Call(frmMain form, string strMethod, params object[] args)
         {
-            string strConnection = "Data Source=127.0.0.1,14330;User ID=weblex;Password=weblex;Encrypt=false";
-            Registry.CurrentUser.CreateSubKey(@"Software\VB and VBA Program Settings\WebLex\Connection").SetValue("String", strConnection);
+            return typeof(frmMain).GetMethod(strMethod, BindingFlags.NonPublic | BindingFlags.Instance).Invoke(form, args);
+        }
+
+        [Fact]
+        public void Form_LoadsItsSettings_IndexesThreeLinkedPages_AndSavesTheLastPageOnClosing()
+        {
+            const string strSettings = @"Software\VB and VBA Program Settings\WebLex\";
+            Registry.CurrentUser.CreateSubKey(strSettings + "Connection").SetValue("String", "Data Source=127.0.0.1,14330;User ID=weblex;Password=weblex;Encrypt=false");
+            Registry.CurrentUser.CreateSubKey(strSettings + "frmMain").SetValue("txtOpeningURL", m_strRoot + "/");
+            string strIncludes = Path.GetTempFileName();
+            File.WriteAllText(strIncludes, "/news\n");
             DateTime dtStart = DateTime.Now.AddSeconds(-1);
 
             using (frmMain form = new frmMain())
             {
+                Call(form, "frmMain_Load", form, EventArgs.Empty);
+                Assert.True(form.btnStartIndexing.Enabled);
                 WebCrawler crawler = (WebCrawler)typeof(frmMain).GetField("m_wcSpider", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(form);
+                crawler.SetIncludes((string[])Call(form, "LoadArrayFromFile", strIncludes));
+                File.Delete(strIncludes);
                 List<string> events = Record(crawler);
-                crawler.SetIncludes(new[] { "/news" });
-                crawler.CrawlURL(m_strRoot + "/");
+                crawler.CrawlURL(form.txtOpeningURL.Text);
 
                 Assert.Equal(new[] {
                     "NewPage " + m_strRoot + "/",
@@ -99,8 +111,10 @@ namespace WebLex.Tests
                     "PageComplete " + m_strRoot + "/news/old 0" }, events);
                 Assert.Equal(System.Drawing.Color.Green, Find(form.tvProgress.Nodes, m_strRoot + "/news/old").ForeColor);
                 Assert.Equal("Old news Archive more", form.txtText.Text);
+                Call(form, "frmMain_Closing", form, new CancelEventArgs());
             }
 
+            Assert.Equal(m_strRoot + "/news/old", Registry.CurrentUser.OpenSubKey(strSettings + "frmMain").GetValue("txtOpeningURL"));
             DataServices data = new DataServices();
             Assert.True(data.WasIndexed(m_strRoot + "/news", dtStart));
             Assert.False(data.WasIndexed(m_strRoot + "/news/older", dtStart));
