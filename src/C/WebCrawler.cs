@@ -35,12 +35,17 @@ namespace WebWagon
 
 		public void SetIncludes(string[] strIncludes)
 		{
-			m_strIncludes = Array.FindAll(strIncludes, s => s.Trim() != "");
+			m_strIncludes = Patterns(strIncludes);
 		}
 
 		public void SetExcludes(string[] strExcludes)
 		{
-			m_strExcludes = Array.FindAll(strExcludes, s => s.Trim() != "");
+			m_strExcludes = Patterns(strExcludes);
+		}
+
+		private static string[] Patterns(string[] strLines)
+		{
+			return Array.FindAll(Array.ConvertAll(strLines, s => s.Trim()), s => s != "");
 		}
 
 		/// <summary>
@@ -55,8 +60,9 @@ namespace WebWagon
 
 			while (queue.Count > 0 && !m_bStopped)
 			{
-				string strPageURL = queue.Peek().Key;
-				int intLevel = queue.Dequeue().Value;
+				KeyValuePair<string, int> item = queue.Dequeue();
+				string strPageURL = item.Key;
+				int intLevel = item.Value;
 				int intReturnCode = 0;
 				try
 				{
@@ -98,9 +104,9 @@ namespace WebWagon
 		{
 			bool bIncluded = m_strIncludes.Length == 0;
 			foreach (string strInclude in m_strIncludes)
-				bIncluded |= strURL.IndexOf(strInclude.Trim(), StringComparison.OrdinalIgnoreCase) >= 0;
+				bIncluded |= strURL.IndexOf(strInclude, StringComparison.OrdinalIgnoreCase) >= 0;
 			foreach (string strExclude in m_strExcludes)
-				bIncluded &= strURL.IndexOf(strExclude.Trim(), StringComparison.OrdinalIgnoreCase) < 0;
+				bIncluded &= strURL.IndexOf(strExclude, StringComparison.OrdinalIgnoreCase) < 0;
 			return bIncluded;
 		}
 
