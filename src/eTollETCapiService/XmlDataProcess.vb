@@ -67,17 +67,17 @@ Public Class XmlDataProcess
 
             WriteLogFile(" ------------------ " & apiName & ": " & xFileName & ", " & result)
 
-            DAL.ExecuteSQL("etc_api_Resp_UpdateMsg", 0,
-                           DAL.GetSqlParam("@msgId", SqlDbType.VarChar, 50, msgId),
-                           DAL.GetSqlParam("@transId", SqlDbType.VarChar, 50, transId),
-                           DAL.GetSqlParam("@result", SqlDbType.VarChar, 50, result),
-                           DAL.GetSqlParam("@errCode", SqlDbType.VarChar, 50, errCode))
-
             ' Verify signature
             If Not CheckSigningKey(xmlDoc) Then
                 WriteLogFile(" ------------------ " & apiName & ":" & xFileName & ", Invalid Signature Key.")
                 Return False
             End If
+
+            DAL.ExecuteSQL("etc_api_Resp_UpdateMsg", 0,
+                           DAL.GetSqlParam("@msgId", SqlDbType.VarChar, 50, msgId),
+                           DAL.GetSqlParam("@transId", SqlDbType.VarChar, 50, transId),
+                           DAL.GetSqlParam("@result", SqlDbType.VarChar, 50, result),
+                           DAL.GetSqlParam("@errCode", SqlDbType.VarChar, 50, errCode))
 
             Return True
         Catch ex As Exception

@@ -159,6 +159,8 @@ Public Class ServiceTests
     Public Sub Messages_ChangedAfterSigningOrMissingAnElement_AreRefused()
         Dim changed = Sign(RespPay("PAY2", "TAG-PAY2")).Replace("MH12PAY", "MH12XXX")
         Assert.Equal(HttpStatusCode.Unauthorized, Post("ResponsePay/10", changed).StatusCode)
+        ' The SQL Server stand-in logs each call to LocalBasePath, where ./run starts it.
+        Assert.DoesNotContain("@msgId=PAY2,", IO.File.ReadAllText(Constants.LocalBasePath & "sqlserver.log"))
 
         Dim withoutResp = RespPay("PAY3", "TAG-PAY3")
         withoutResp.Element("Resp").Remove()

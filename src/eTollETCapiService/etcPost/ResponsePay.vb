@@ -18,9 +18,8 @@ Public Class ResponsePay
             Dim refMsgId As Object = node2.Attributes!id.Value
             Dim result As Object = node3.Attributes!result.Value
             Dim errCode As Object = node3.Attributes!respCode.Value
-            ' FareType is read before verification, so a Resp without it throws even when the
-            ' result is a failure.
-            Dim FareType As Object = node3.Attributes!FareType.Value
+            ' FareType is optional here, so a failure result without it is still verified.
+            Dim FareType As Object = node3.Attributes!FareType?.Value
             Dim tagId As Object
             Dim TID As Object
             Dim TollFare As Object
