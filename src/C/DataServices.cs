@@ -22,8 +22,8 @@ namespace C
             strConString = GetSetting(System.Windows.Forms.Application.ProductName, "Connection", "String", "????????");
             if (strConString.IndexOfAny("?".ToCharArray()) >= 0)
             {
-                frmInputBox objInput = new frmInputBox();
-                strConString = objInput.InputBox("Connection string?", "Connection String", strConString);
+                using (frmInputBox objInput = new frmInputBox())
+                    strConString = objInput.InputBox("Connection string?", "Connection String", strConString);
                 // An empty result means the dialog was cancelled, so nothing is saved and the
                 // connection attempt below is made with an empty string.
                 if (strConString != "") SaveSetting(System.Windows.Forms.Application.ProductName, "Connection", "String", strConString);
@@ -82,10 +82,10 @@ namespace C
 				do
 				{
 					long lngSpacePos;
-					// RightToLeft makes Match return the last space in the text rather than the
-					// first.
+					// RightToLeft makes Match return the last space within the first 8000
+					// characters rather than the first.
 					Regex objWhitespaces=new Regex(" ", RegexOptions.RightToLeft);
-					Match matchSpace = objWhitespaces.Match(strContent);
+					Match matchSpace = objWhitespaces.Match(strContent, 0, 8000);
 					lngSpacePos = matchSpace.Index;
 
 					// An index of 0 is taken to mean that no space was found.
@@ -105,7 +105,7 @@ namespace C
 					bFirst = false;
                        
 					strContent = strContent.Substring((int)(lngSpacePos + 1));
-				} while (strContent == "");
+				} while (strContent.Length >= 8000);
 			}
 
 			//last one to complete	
@@ -165,6 +165,7 @@ namespace C
             // GetValue gives Default when the value is absent, and the cast throws if the stored
             // value is not a string.
             if (objRegistryKey != null) strKeyValue = (string)objRegistryKey.GetValue(Key, Default);
+            if (objRegistryKey != null) objRegistryKey.Close();
             return strKeyValue;
         }
 
@@ -174,6 +175,7 @@ namespace C
             // CreateSubKey opens the key if it already exists.
             objRegistryKey = Registry.CurrentUser.CreateSubKey(@"Software\VB and VBA Program Settings\" + AppName + "\\" + Section);
             objRegistryKey.SetValue(Key, Setting);
+            objRegistryKey.Close();
         }
 
         private string StripSpecialCharacters(string strContent)

@@ -118,6 +118,11 @@ namespace WebLex.Tests
             DataServices data = new DataServices();
             Assert.True(data.WasIndexed(m_strRoot + "/news", dtStart));
             Assert.False(data.WasIndexed(m_strRoot + "/news/older", dtStart));
+
+            // A page of 8000 characters or more is sent in chunks, also when it ends in a space.
+            string strLong = new StringBuilder().Insert(0, "word ", 3300).ToString();
+            data.IndexContent("Long", m_strRoot + "/long", strLong);
+            Assert.True(data.WasIndexed(m_strRoot + "/long", dtStart));
         }
 
         [Fact]
