@@ -429,6 +429,7 @@ namespace C
 			//Save the last path to be used
 			m_dsWebLex.SaveSetting(System.Windows.Forms.Application.ProductName, this.Name, txtOpeningURL.Name, txtOpeningURL.Text);
 			m_wcSpider.Dispose();
+			m_dsWebLex.Dispose();
 		}
 
 	}
