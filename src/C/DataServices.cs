@@ -164,8 +164,11 @@ namespace C
             strKeyValue = Default;
             // GetValue gives Default when the value is absent, and the cast throws if the stored
             // value is not a string.
-            if (objRegistryKey != null) strKeyValue = (string)objRegistryKey.GetValue(Key, Default);
-            if (objRegistryKey != null) objRegistryKey.Close();
+            if (objRegistryKey != null)
+            {
+                strKeyValue = (string)objRegistryKey.GetValue(Key, Default);
+                objRegistryKey.Close();
+            }
             return strKeyValue;
         }
 
