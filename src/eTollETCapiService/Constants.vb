@@ -5,10 +5,10 @@ Imports System.IO
 Namespace eTollETCapiService
 Public Module Constants
 
-    Public ReadOnly LocalBasePath As String = GetConfigData_25("LocalBasePath")
-    Public ReadOnly ConfigFile As String = GetConfigData_25("ConfigFile")
+    Public ReadOnly LocalBasePath As String = GetConfigData("LocalBasePath")
+    Public ReadOnly ConfigFile As String = GetConfigData("ConfigFile")
 
-    Public Function GetConfigData_25(key As String) As String
+    Public Function GetConfigData(key As String) As String
         Return If(ConfigurationManager.AppSettings(key), "")
     End Function
 

@@ -141,7 +141,7 @@ Public Class XmlDataProcess
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
             handler.ServerCertificateValidationCallback = New RemoteCertificateValidationCallback(AddressOf InternalCallback)
 
-            Dim clientCer As String = GetConfigData_25("Bank_Signed_2Way_Cer")
+            Dim clientCer As String = GetConfigData("Bank_Signed_2Way_Cer")
             If clientCer <> "" Then
                 handler.ClientCertificateOptions = ClientCertificateOption.Manual
                 handler.ClientCertificates.Add(New X509Certificate2(clientCer))
@@ -153,10 +153,10 @@ Public Class XmlDataProcess
                 client.DefaultRequestHeaders.Accept.Clear()
                 client.DefaultRequestHeaders.Accept.Add(New MediaTypeWithQualityHeaderValue("application/xml"))
 
-                Dim clientId As String = GetConfigData_25("Bank_IMB_Client_Id")
+                Dim clientId As String = GetConfigData("Bank_IMB_Client_Id")
                 If clientId <> "" Then client.DefaultRequestHeaders.Add("X-IBM-Client-Id", clientId)
 
-                Dim clientSecret As String = GetConfigData_25("Bank_IMB_Client_Secret_Key")
+                Dim clientSecret As String = GetConfigData("Bank_IMB_Client_Secret_Key")
                 If clientSecret <> "" Then client.DefaultRequestHeaders.Add("X-IBM-Client-Secret", clientSecret)
 
                 Using content As New StringContent(xmlData, System.Text.Encoding.UTF8, "application/xml")
@@ -198,8 +198,8 @@ Public Class XmlDataProcess
 
         Dim rsaKey As New RSACryptoServiceProvider()
 
-        Dim pvtCer As String = GetConfigData_25("Plaza_Signed_Xml_Pvt_Cer")
-        Dim pvtPass As String = GetConfigData_25("Plaza_Signed_Xml_Pvt_Pass")
+        Dim pvtCer As String = GetConfigData("Plaza_Signed_Xml_Pvt_Cer")
+        Dim pvtPass As String = GetConfigData("Plaza_Signed_Xml_Pvt_Pass")
 
         Dim cert As X509Certificate2
         If pvtPass = "" Then
@@ -248,7 +248,7 @@ Public Class XmlDataProcess
 
         CryptoConfig.AddAlgorithm(GetType(System.Deployment.Internal.CodeSigning.RSAPKCS1SHA256SignatureDescription), signatureMethod)
 
-        Dim cerPath As String = ConfigFile & GetConfigData_25("Bank_Signed_Xml_Pbl_Cer_Name_Host")
+        Dim cerPath As String = ConfigFile & GetConfigData("Bank_Signed_Xml_Pbl_Cer_Name_Host")
         Dim cert As New X509Certificate2(cerPath, X509KeyStorageFlags.Exportable)
         Dim rsaKey As RSACryptoServiceProvider = CType(cert.PublicKey.Key, RSACryptoServiceProvider)
 
