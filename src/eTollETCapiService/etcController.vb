@@ -84,7 +84,7 @@ Public Class etcController
 
         Try
             ' Log server ip address
-            AddressLogin(request.Properties)
+            LogServerAddress(request.Properties)
 
             ' Load xml document from request body
             XMLdoc.Load(request.Content.ReadAsStreamAsync().Result)
@@ -112,7 +112,7 @@ Public Class etcController
 
         Try
             ' Log server ip address
-            AddressLogin(request.Properties)
+            LogServerAddress(request.Properties)
 
             ' Load xml document from request body
             XMLdoc.Load(request.Content.ReadAsStreamAsync().Result)
@@ -133,7 +133,7 @@ Public Class etcController
     End Function
 
     <HttpPost, Route("etc/TollViolationResponse/10")>
-    Public Function Pos_TollViolationResponset(request As HttpRequestMessage) As HttpResponseMessage
+    Public Function Post_TollViolationResponse(request As HttpRequestMessage) As HttpResponseMessage
         Dim isValidMsg As Boolean = False
 
         Dim XMLdoc As New Xml.XmlDocument
@@ -159,7 +159,7 @@ Public Class etcController
 
 
     <HttpPost, Route("etc/GetExceptionResponse/10")>
-    Public Function Pos_GetExceptionResponse(request As HttpRequestMessage) As HttpResponseMessage
+    Public Function Post_GetExceptionResponse(request As HttpRequestMessage) As HttpResponseMessage
         Dim isValidMsg As Boolean = False
 
         Dim XMLdoc As New Xml.XmlDocument
@@ -167,7 +167,7 @@ Public Class etcController
 
         Try
             ' Log server ip address
-            AddressLogin(request.Properties)
+            LogServerAddress(request.Properties)
 
             ' Load xml document from request body
             XMLdoc.Load(request.Content.ReadAsStreamAsync().Result)
@@ -188,7 +188,7 @@ Public Class etcController
 
 
     <HttpPost, Route("etc/ReqTagDetailLane/11")>
-    Public Function Pos_ReqTagDetaillLane(request As HttpRequestMessage) As HttpResponseMessage
+    Public Function Post_ReqTagDetailLane(request As HttpRequestMessage) As HttpResponseMessage
         Dim isValidMsg As Boolean = False
         Dim respContent As String = ""
 
@@ -227,7 +227,7 @@ Public Class etcController
     Public Function Get_PlazaNameResponse(request As HttpRequestMessage) As IHttpActionResult
         Try
             ' Log server ip address
-            AddressLogin(request.Properties)
+            LogServerAddress(request.Properties)
 
             WriteLogFile(" ------------------ Plaza Name Requested.")
 
@@ -240,10 +240,10 @@ Public Class etcController
         End Try
     End Function
 
-    Private Sub AddressLogin(prprt As IDictionary(Of String, Object))
+    Private Sub LogServerAddress(properties As IDictionary(Of String, Object))
         Try
-            If prprt.ContainsKey("MS_HttpContext") Then
-                WriteLogFile(" -- Server Ip:" & TryCast(prprt("MS_HttpContext"), System.Web.HttpContextWrapper).Request.UserHostAddress)
+            If properties.ContainsKey("MS_HttpContext") Then
+                WriteLogFile(" -- Server Ip:" & TryCast(properties("MS_HttpContext"), System.Web.HttpContextWrapper).Request.UserHostAddress)
             Else
                 WriteLogFile(" -- Server Ip:Not found")
             End If
