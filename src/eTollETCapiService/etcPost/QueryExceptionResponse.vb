@@ -86,10 +86,10 @@ Public Class QueryExceptionResponse
                 dt.Columns.Add(col)
             End If
         Next
-        Dim colunt As Integer = dt.Columns.Count
+        Dim columnCount As Integer = dt.Columns.Count
         For i As Integer = 0 To xnl.Count - 1
             Dim nr As Data.DataRow = dt.NewRow
-            For ii As Integer = 0 To colunt - 1
+            For ii As Integer = 0 To columnCount - 1
                 ' Values are matched to columns by child position, not by name.
                 nr(ii) = xnl.Item(i).ChildNodes(ii).InnerText
             Next

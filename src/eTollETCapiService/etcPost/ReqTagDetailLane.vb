@@ -10,7 +10,6 @@ Public Class ReqTagDetailLane
             Dim node1 = element.SelectSingleNode("Head") 'Head Node
             Dim node2 = element.SelectSingleNode("Tag") 'Tag Node
             Dim ts As Object = Convert.ToDateTime(node1.Attributes!ts.Value)
-            Dim tagdata As Object = node2.Attributes!TagData 'Tag Data
             Dim TagId As Object = node2.Attributes!TagID.Value 'TagId
             Dim TagStatus As Object = node2.Attributes!TagStatus.Value 'TagStatus
             Dim LaneId As Object = node2.Attributes!LaneId.Value 'LaneId
@@ -25,11 +24,11 @@ Public Class ReqTagDetailLane
                 ' and returns False.
                 With ds.Tables(0).Rows(0)
                     Dim xdoc As XDocument
-                    Dim [then] As String
+                    Dim xFileName As String
                     Dim hostname As String = .Item("destinationHost").ToString()
                     ' This name labels both the sent request and the saved reply. It joins the
                     ' message date as yyyyMMdd with api_MsgId.
-                    [then] = "ReqTagDetails_" & Convert.ToDateTime(.Item("api_Time")).ToString("yyyyMMdd") & "_" & .Item("api_MsgId").ToString
+                    xFileName = "ReqTagDetails_" & Convert.ToDateTime(.Item("api_Time")).ToString("yyyyMMdd") & "_" & .Item("api_MsgId").ToString
                     xdoc = <?xml version="1.0" encoding="UTF-8"?>
                            <etc:ReqTagDetails xmlns:etc="http://npci.org/etc/schema/">
                                <Head ver="1.0" ts=<%= Constants.ToDatetime(.Item("api_Time")) %> orgId=<%= .Item("OrgId").ToString %> msgId=<%= .Item("api_MsgId").ToString %>/>
@@ -39,10 +38,10 @@ Public Class ReqTagDetailLane
                            </etc:ReqTagDetails>
                     ' Element 0 holds the status code compared below, and element 1 holds the
                     ' reply body.
-                    Dim xmlResult() As String = XmlDataProcess.Send(xdoc, hostname, 0, [then], .Item("api_Id"), True)
+                    Dim xmlResult() As String = XmlDataProcess.Send(xdoc, hostname, 0, xFileName, .Item("api_Id"), True)
                     ' The reply is saved before the status check, so replies with other codes are
                     ' kept on file too.
-                    XmlDataProcess.SaveXmlFile(Nothing, XmlDataProcess.ToXmlDoc(xmlResult(1)), [then])
+                    XmlDataProcess.SaveXmlFile(Nothing, XmlDataProcess.ToXmlDoc(xmlResult(1)), xFileName)
                     Constants.WriteLogFile("Return Code " & xmlResult(0))
                     If xmlResult(0) = "200" Or xmlResult(0) = "202" Then
                         returnString = xmlResult(1)
