@@ -234,7 +234,7 @@ Public Class XmlDataProcess
         signer.ComputeSignature()
 
         Dim xmlDigitalSignature As XmlElement = signer.GetXml()
-        xmlDoc.DocumentElement.AppendChild(signer.GetXml())
+        xmlDoc.DocumentElement.AppendChild(xmlDigitalSignature)
 
         Return xmlDoc.OuterXml
     End Function
