@@ -78,33 +78,33 @@ namespace C
 				IndexWords(strTitle, strURL, strContent, bFirst);
 			else
 			{
-				//split up the text and break it into 8000 character senences
+				//split up the text and break it into 8000 character sentences
 				do
 				{
-					long lngSpacePos;
+					int intSpacePos;
 					// RightToLeft makes Match return the last space within the first 8000
 					// characters rather than the first.
 					Regex objWhitespaces=new Regex(" ", RegexOptions.RightToLeft);
 					Match matchSpace = objWhitespaces.Match(strContent, 0, 8000);
-					lngSpacePos = matchSpace.Index;
+					intSpacePos = matchSpace.Index;
 
 					// An index of 0 is taken to mean that no space was found.
-					if (lngSpacePos == 0)
+					if (intSpacePos == 0)
 					{
-						lngSpacePos = strContent.Length + 1;
+						intSpacePos = strContent.Length + 1;
                         
-						if (lngSpacePos > 8000)
-							//get out we're going to oveflow
+						if (intSpacePos > 8000)
+							//get out we're going to overflow
 							break;
 					}
                        
-					IndexWords(strTitle, strURL, Left(strContent, (int)lngSpacePos), bFirst);
+					IndexWords(strTitle, strURL, Left(strContent, intSpacePos), bFirst);
 
 					// Only the first chunk asks Addwords to replace the URL's existing entries,
 					// and later chunks are added to them.
 					bFirst = false;
                        
-					strContent = strContent.Substring((int)(lngSpacePos + 1));
+					strContent = strContent.Substring(intSpacePos + 1);
 				} while (strContent.Length >= 8000);
 			}
 
@@ -185,17 +185,17 @@ namespace C
 		{
             // These entries are regular expressions, so metacharacters are escaped; each match
             // becomes a space so the words on either side stay apart.
-            string[] strArray1 = new string[20] { "\t", "\n", "\r", "&",
+            string[] strSeparators = new string[20] { "\t", "\n", "\r", "&",
                 "\\*", "\\+", ",", ";", "-", "\\.", "/", "{", "}", "\\|", "~", "<", ">", ":", "=", "_"};
 			// These matches are removed without adding a space, so "don't" becomes "dont".
-			string[] strArray2 = new string[14] {"!", "\"", "#", "\\$", "%", "'", "\\(", "\\)", 
+			string[] strPunctuation = new string[14] {"!", "\"", "#", "\\$", "%", "'", "\\(", "\\)", 
                                                     "\\[", "\\]", "\\?", "@", "©", "\\^"} ;
 			int intLoop;
-			for (intLoop = 0; intLoop < strArray1.Length; intLoop++)
-				strContent = Regex.Replace(strContent, strArray1[intLoop], " ");
+			for (intLoop = 0; intLoop < strSeparators.Length; intLoop++)
+				strContent = Regex.Replace(strContent, strSeparators[intLoop], " ");
 
-			for (intLoop = 0; intLoop < strArray2.Length; intLoop++)
-				strContent = Regex.Replace(strContent, strArray2[intLoop], "");
+			for (intLoop = 0; intLoop < strPunctuation.Length; intLoop++)
+				strContent = Regex.Replace(strContent, strPunctuation[intLoop], "");
 
 			return strContent;
 

@@ -33,7 +33,7 @@ namespace C
 		// These contain the spacing between the controls and the form borders
 		// It's calculated in the form resize event
 		private float m_sngTVWidthDiff = 0f;
-		private float m_sngTVHeightDIff = 0f;
+		private float m_sngTVHeightDiff = 0f;
 		private float m_sngTextLeftDiff = 0f;
 		private float m_sngTextWidthDiff = 0f;
 		private float m_sngTextHeightDiff = 0f; 
@@ -186,7 +186,7 @@ namespace C
 
 			// Calculate offsets between controls and borders of form
 			m_sngTVWidthDiff = (Width / 2) - tvProgress.Width;
-			m_sngTVHeightDIff = Height - tvProgress.Height;
+			m_sngTVHeightDiff = Height - tvProgress.Height;
 			m_sngTextWidthDiff = (Width / 2) - txtText.Width;
 			m_sngTextLeftDiff = txtText.Left - (Width / 2);
 			m_sngTextHeightDiff = Height - txtText.Height;
@@ -414,7 +414,7 @@ namespace C
 
 			// Move the stuff around on the screen
 			tvProgress.Width = (Width / 2) - (System.Int32)m_sngTVWidthDiff;
-			tvProgress.Height = (Height - (System.Int32)m_sngTVHeightDIff);
+			tvProgress.Height = (Height - (System.Int32)m_sngTVHeightDiff);
 			txtText.Left = (Width / 2) + (System.Int32)m_sngTextLeftDiff;
 			txtText.Width = (Width / 2) - (System.Int32)m_sngTextWidthDiff;
 			txtText.Height = (Height - (System.Int32)m_sngTextHeightDiff);
